@@ -1,0 +1,40 @@
+Imports System.Data.SQLite
+
+''' <summary>
+''' Creates the SQLite table for T through GenericCrud as part of construction.
+''' </summary>
+Public Class TableCreation(Of T)
+    Protected ReadOnly _crud As GenericCrud
+    Protected ReadOnly _mutexName As Object
+    Protected _tableBlueprint As TableBlueprint(Of T)
+    Friend Sub New(crud As GenericCrud, recreateIfItAlreadyExists As Boolean, Optional mutexName As String = Nothing)
+        _crud = crud
+        _mutexName = mutexName
+        ' The blueprint must exist before createTable, which reads it.
+        createTableBlueprint()
+        createTable(recreateIfItAlreadyExists)
+    End Sub
+    Public Sub New(libraryDatabaseName As String, Optional companyNumber As Integer? = Nothing, Optional recreateIfItAlreadyExists As Boolean = True, Optional mutexName As String = Nothing)
+        _mutexName = mutexName
+        _crud = New GenericCrud(libraryDatabaseName, companyNumber)
+        _tableBlueprint = New TableBlueprint(Of T)
+        createTable(recreateIfItAlreadyExists)
+    End Sub
+    Public Sub New()
+    End Sub
+    Public Sub createTable(recreateIfItAlreadyExists As Boolean)
+        Dim tableName As String = _tableBlueprint.GetTableName
+        If recreateIfItAlreadyExists Then
+            Dim dropTableQuery As String = "drop table if exists " & tableName
+            _crud.executeSqliteNonQuery(dropTableQuery, Nothing, Nothing, _mutexName)
+        End If
+        ' Without the drop, an existing table makes this plain create statement fail. The name
+        ' goes in unquoted, so it must be a valid identifier.
+        Dim createTableQuery As String = "create table " & tableName & _tableBlueprint.GetCreateTableSql
+        _crud.executeSqliteNonQuery(createTableQuery, New List(Of SQLiteParameter), New List(Of List(Of Object)), _mutexName)
+    End Sub
+    Protected Overridable Sub createTableBlueprint()
+        _tableBlueprint = New TableBlueprint(Of T)
+    End Sub
+
+End Class
