@@ -393,6 +393,10 @@ Public Class Crud
 End Class
 
 Friend Module SqlQueryBuilder
+    ' Where parameters and set parameters take different prefixes, so that a field named in both
+    ' lists of an update gets two parameters.
+    Friend Const sqliteParamCharacter As String = "@"
+    Friend Const sqliteParamUpdateCharacter As String = "$"
 
     Friend Function BuildInsertStatement(tableName As String, whereFieldNames As List(Of String), whereValues As List(Of List(Of Object))) As String
         'Assume whereValues is never Nothing
