@@ -1,13 +1,13 @@
 Imports System.Data.SQLite
 
 ''' <summary>
-''' Creates the SQLite table for T through GenericCrud as part of construction.
+''' Creates the SQLite table for T through Crud as part of construction.
 ''' </summary>
 Public Class TableCreation(Of T)
-    Protected ReadOnly _crud As GenericCrud
+    Protected ReadOnly _crud As Crud
     Protected ReadOnly _mutexName As Object
     Protected _tableBlueprint As TableBlueprint(Of T)
-    Friend Sub New(crud As GenericCrud, recreateIfItAlreadyExists As Boolean, Optional mutexName As String = Nothing)
+    Friend Sub New(crud As Crud, recreateIfItAlreadyExists As Boolean, Optional mutexName As String = Nothing)
         _crud = crud
         _mutexName = mutexName
         ' The blueprint must exist before createTable, which reads it.
@@ -16,7 +16,7 @@ Public Class TableCreation(Of T)
     End Sub
     Public Sub New(libraryDatabaseName As String, Optional companyNumber As Integer? = Nothing, Optional recreateIfItAlreadyExists As Boolean = True, Optional mutexName As String = Nothing)
         _mutexName = mutexName
-        _crud = New GenericCrud(libraryDatabaseName, companyNumber)
+        _crud = New Crud(libraryDatabaseName, companyNumber)
         _tableBlueprint = New TableBlueprint(Of T)
         createTable(recreateIfItAlreadyExists)
     End Sub
@@ -26,12 +26,12 @@ Public Class TableCreation(Of T)
         Dim tableName As String = _tableBlueprint.GetTableName
         If recreateIfItAlreadyExists Then
             Dim dropTableQuery As String = "drop table if exists " & tableName
-            _crud.executeSqliteNonQuery(dropTableQuery, Nothing, Nothing, _mutexName)
+            _crud.executeSql(dropTableQuery, Nothing, Nothing, _mutexName)
         End If
         ' Without the drop, an existing table makes this plain create statement fail. The name
         ' goes in unquoted, so it must be a valid identifier.
         Dim createTableQuery As String = "create table " & tableName & _tableBlueprint.GetCreateTableSql
-        _crud.executeSqliteNonQuery(createTableQuery, New List(Of SQLiteParameter), New List(Of List(Of Object)), _mutexName)
+        _crud.executeSql(createTableQuery, New List(Of SQLiteParameter), New List(Of List(Of Object)), _mutexName)
     End Sub
     Protected Overridable Sub createTableBlueprint()
         _tableBlueprint = New TableBlueprint(Of T)
