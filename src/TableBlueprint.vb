@@ -200,7 +200,7 @@ Public Class TableBlueprint(Of T)
         For Each instance In instances
             existingRecord = New List(Of Object)
             For Each b In _fields
-                If b.isUserDefinedPrimaryKeyComponent Then
+                If Not b.isUserDefinedPrimaryKeyComponent Then
                     fieldValue = b.calculateFieldValue(Of T)(instance)
                     existingRecord.Add(fieldValue)
                 End If

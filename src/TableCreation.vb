@@ -17,7 +17,7 @@ Public Class TableCreation(Of T)
     Public Sub New(libraryDatabaseName As String, Optional companyNumber As Integer? = Nothing, Optional recreateIfItAlreadyExists As Boolean = True, Optional mutexName As String = Nothing)
         _mutexName = mutexName
         _crud = New Crud(libraryDatabaseName, companyNumber)
-        _tableBlueprint = New TableBlueprint(Of T)
+        createTableBlueprint()
         createTable(recreateIfItAlreadyExists)
     End Sub
     Public Sub New()
@@ -28,9 +28,9 @@ Public Class TableCreation(Of T)
             Dim dropTableQuery As String = "drop table if exists " & tableName
             _crud.executeSql(dropTableQuery, Nothing, Nothing, _mutexName)
         End If
-        ' Without the drop, an existing table makes this plain create statement fail. The name
-        ' goes in unquoted, so it must be a valid identifier.
-        Dim createTableQuery As String = "create table " & tableName & _tableBlueprint.GetCreateTableSql
+        ' Without the drop, an existing table is kept as it is. The name goes in unquoted, so it
+        ' must be a valid identifier.
+        Dim createTableQuery As String = "create table if not exists " & tableName & _tableBlueprint.GetCreateTableSql
         _crud.executeSql(createTableQuery, New List(Of SQLiteParameter), New List(Of List(Of Object)), _mutexName)
     End Sub
     Protected Overridable Sub createTableBlueprint()

@@ -29,6 +29,26 @@ Public Class NarrowShelf
     Public Shadows Property Label As Integer
 End Class
 
+Public Class TitleOnlyBookCreation
+    Inherits TableCreation(Of Book)
+
+    Public Sub New(file As String)
+        MyBase.New(file)
+    End Sub
+
+    Protected Overrides Sub createTableBlueprint()
+        _tableBlueprint = New TitleOnlyBlueprint()
+    End Sub
+
+    Private Class TitleOnlyBlueprint
+        Inherits TableBlueprint(Of Book)
+
+        Public Sub New()
+            _fields.RemoveAt(2)
+        End Sub
+    End Class
+End Class
+
 Public Class TableCreationTests
     Inherits DatabaseTest
 
@@ -62,6 +82,8 @@ Public Class TableCreationTests
         Assert.Equal("(s1330812711,Name,s1330812727, PRIMARY KEY(s1330812711,s1330812727))", New TableBlueprint(Of s1330811985)().GetCreateTableSql())
         _crud.insertRecords("s1330811985", fields, New List(Of List(Of Object)) From {New List(Of Object) From {"a", "first", 1}, New List(Of Object) From {"a", "second", 2}})
         Assert.Throws(Of SQLiteException)(Function() _crud.insertRecords("s1330811985", fields, New List(Of List(Of Object)) From {New List(Of Object) From {"a", "again", 1}}))
+        Dim record As New s1330811985 With {.s1330812711 = "a", .Name = "third", .s1330812727 = 3}
+        Assert.Equal({"third"}, New TableBlueprint(Of s1330811985)().GetNonKeyFieldValueRows(New List(Of s1330811985) From {record}).Single())
     End Sub
 
     <Fact>
@@ -74,6 +96,13 @@ Public Class TableCreationTests
 
         creation = New TableCreation(Of Book)(_file, recreateIfItAlreadyExists:=True)
         Assert.Equal(0, _crud.readRecords("Book", Nothing, Nothing, New List(Of List(Of Object))).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ASubclassBlueprintGivesTheTableItsColumns()
+        Dim creation As New TitleOnlyBookCreation(_file)
+
+        Assert.Equal(StringDecoder.cb(-1330812022) & ",Title", Columns("Book"))
     End Sub
 
     <Fact>
