@@ -32,9 +32,9 @@ Public Class CrudError
 
     Public ReadOnly Property sqliteError() As SQLiteException
         Get
-            ' When built from a non-SQLite exception through the second constructor, this cast
-            ' throws InvalidCastException instead of returning Nothing.
-            Return CType(_sqliteError, SQLiteException)
+            ' When built from a non-SQLite exception through the second constructor, this returns
+            ' Nothing.
+            Return TryCast(_sqliteError, SQLiteException)
         End Get
     End Property
 
@@ -201,12 +201,12 @@ Public Class Crud
                 dbTransaction.Commit()
             End Using
         Catch e As SQLiteException
-            ' This case is recorded rather than thrown: the transaction was not committed and is
-            ' rolled back, yet the results of rows run before the error are still returned, and
-            ' the remaining batches keep running.
+            ' This case is recorded and then thrown: the transaction was not committed and is
+            ' rolled back, and the remaining batches do not run.
             If e.Message.StartsWith("SQL logic error") Then
                 Dim newError As New CrudError("SQL logic error", "check for incorrect table or column names in the SQL string", e)
                 _errors.Add(newError)
+                Throw New SQLiteException(e.Message & " " & newError.errorMessage & "; SQL string->" & sqlString & "<-" & sqliteParams.Count, e)
             ElseIf e.Message.Contains("no such variable") Then
                 Throw New SQLiteException(e.Message & " check that parameters in SQL string have correct prefix ('@')", e)
             ElseIf e.Message.Contains("unloaded reference to") Then
@@ -277,6 +277,7 @@ Public Class Crud
             If e.Message.StartsWith("SQL logic error") Then
                 Dim newError As New CrudError("SQL logic error", "check for incorrect table or column names in the SQL string", e)
                 _errors.Add(newError)
+                Throw New SQLiteException(e.Message & " " & newError.errorMessage & "; SQL string->" & sqlString & "<-" & Join(sqliteParameterList), e)
             ElseIf e.Message.Contains("no such variable") Then
                 Throw New SQLiteException(e.Message & " check that parameters in SQL string have correct prefix ('@')", e)
             ElseIf e.Message.Contains("unloaded reference to") Then
@@ -286,7 +287,7 @@ Public Class Crud
             ElseIf e.Message.StartsWith("ambiguous column name") And e.Message.Contains("SQL logic error") Then
                 Throw New SQLiteException(e.Message & " check that parameters in SQL string have correct prefix ('@') and SQL syntax is correct; SQL string->" & sqlString & "<-" & Join(sqliteParameterList), e)
             Else
-                Throw New SQLiteException(" SQL string->" & sqlString & "<-" & Join(sqliteParameterList))
+                Throw New SQLiteException(e.Message & " SQL string->" & sqlString & "<-" & Join(sqliteParameterList), e)
             End If
         Catch e As InvalidOperationException
             Throw New SQLiteException(" SQL string->" & sqlString & "<-" & Join(sqliteParameterList) & " Check the SQL for syntax errors; easier to debug this way (outside the context of a Mutex and Transaction).")

@@ -119,17 +119,24 @@ Public Class CrudTests
     End Sub
 
     <Fact>
-    Public Sub AMissingTableIsRecordedAndOtherFailuresThrowWithTheSql()
-        _crud.executeSql("delete from Missing", Nothing, Nothing)
-        _crud.readRecords("Missing", Nothing, Nothing, New List(Of List(Of Object)))
+    Public Sub EveryFailureThrowsWithTheSqlAndItsCauseAndLogicErrorsAreAlsoRecorded()
+        Dim write As SQLiteException = Assert.Throws(Of SQLiteException)(Function() _crud.insertRecords("Book", New List(Of String) From {"Title", "Pagez"}, Rows({"Dune", 412})))
+        Assert.Contains("insert into Book (Title,Pagez)", write.Message)
+        Assert.Throws(Of SQLiteException)(Function() _crud.readRecords("Missing", Nothing, Nothing, New List(Of List(Of Object))))
 
         Assert.Equal({"SQL logic error", "SQL logic error"}, _crud.GetErrors().Select(Function(e) e.errorType))
-        Assert.Contains("no such table: Missing", _crud.GetErrors()(0).concatenatedError)
+        Assert.Contains("has no column named Pagez", _crud.GetErrors()(0).concatenatedError)
 
         InsertThreeBooks()
         Dim repeated As SQLiteException = Assert.Throws(Of SQLiteException)(Function() InsertThreeBooks())
         Assert.Contains("insert into Book (Title,Pages) values (@Title,@Pages)", repeated.Message)
         Assert.Equal("Dune,Emma,Ulysses", Titles())
+
+        Dim notADatabase As String = Path.Combine(_folder, "notes.db")
+        File.WriteAllText(notADatabase, New String("x"c, 1024))
+        Dim unread As SQLiteException = Assert.Throws(Of SQLiteException)(Function() Titles(New Crud(notADatabase)))
+        Assert.Contains("file is not a database", unread.Message)
+        Assert.IsType(Of SQLiteException)(unread.InnerException)
     End Sub
 
     <Fact>
