@@ -107,10 +107,10 @@ Public Class Crud
     End Function
 
     Public Function deleteRecords(tableName As String, whereFieldNames As List(Of String), whereValues As List(Of List(Of Object)), Optional mutexName As String = Nothing) As List(Of CommandResult)
-        ' When Any(whereValues) is false, BuildValueRows adds no where clause, so the delete has
+        ' When Any(whereValues) is false, BuildWhereClause adds no where clause, so the delete has
         ' no filter and removes every row.
-        Dim sqlString As String = SqlQueryBuilder.BuildInsertStatement(tableName, whereFieldNames, whereValues)
-        ' The parameter names must use the same prefix that BuildValueRows puts into the where
+        Dim sqlString As String = SqlQueryBuilder.BuildDeleteStatement(tableName, whereFieldNames, whereValues)
+        ' The parameter names must use the same prefix that BuildWhereClause puts into the where
         ' clause.
         Dim whereSqliteParameterList As List(Of SQLiteParameter) = SqlQueryBuilder.CreateParameters(whereFieldNames, sqliteParamCharacter)
         Return executeBatches(sqlString, whereSqliteParameterList, whereValues, mutexName)
@@ -299,12 +299,11 @@ Public Class Crud
 
     Public Function insertRecords(tableName As String, insertFieldNames As List(Of String), insertValues As List(Of List(Of Object)), Optional mutexName As String = Nothing) As List(Of CommandResult)
         Dim results As New List(Of CommandResult)
-        Dim sqlString As String = SqlQueryBuilder.BuildTableClause(tableName, insertFieldNames)
+        Dim sqlString As String = SqlQueryBuilder.BuildInsertStatement(tableName, insertFieldNames)
         Dim listOfListsOfInsertValues As List(Of List(Of List(Of Object))) = ListOf(Of Object)(insertValues, LighterSettings.crudBatchSize)
         Dim partialResults As List(Of CommandResult)
-        ' The "@" prefix must match the literal "@" that BuildTableClause writes into the values
-        ' list.
-        Dim insertSqliteParameterList As List(Of SQLiteParameter) = SqlQueryBuilder.CreateParameters(insertFieldNames, "@")
+        ' The prefix must match the one that BuildInsertStatement writes into the values list.
+        Dim insertSqliteParameterList As List(Of SQLiteParameter) = SqlQueryBuilder.CreateParameters(insertFieldNames, sqliteParamCharacter)
         For Each insertValuesSingleBatch As List(Of List(Of Object)) In listOfListsOfInsertValues
             partialResults = ExecuteWithMutex(sqlString, insertSqliteParameterList, insertValuesSingleBatch, mutexName)
             results.AddRange(partialResults)
@@ -313,8 +312,8 @@ Public Class Crud
     End Function
 
     Public Function readRecords(tableName As String, selectFieldNames As List(Of String), whereFieldNames As List(Of String), whereValues As List(Of List(Of Object)), Optional mutexName As String = Nothing) As DataTable
-        Dim sqlString As String = SqlQueryBuilder.BuildConditionalStatement(tableName, selectFieldNames, whereFieldNames, whereValues)
-        Dim sqliteParamsListOfLists As List(Of List(Of SQLiteParameter)) = SqlQueryBuilder.CreateParameterBatches(whereFieldNames, whereValues)
+        Dim sqlString As String = SqlQueryBuilder.BuildSelectStatement(tableName, selectFieldNames, whereFieldNames, whereValues)
+        Dim sqliteParamsListOfLists As List(Of List(Of SQLiteParameter)) = SqlQueryBuilder.CreateWhereParameterRows(whereFieldNames, whereValues)
         Dim dt As DataTable = QueryDataTableWithMutex(sqlString, sqliteParamsListOfLists, mutexName)
         Return dt
     End Function
@@ -337,9 +336,9 @@ Public Class Crud
 
     Public Function updateRecords(tableName As String, setFieldNames As List(Of String), ByRef setSqliteParameterList As List(Of SQLiteParameter), setParams As List(Of List(Of Object)), whereFieldNames As List(Of String), ByRef whereSqliteParameterList As List(Of SQLiteParameter), whereParams As List(Of List(Of Object)), Optional mutexName As String = Nothing) As List(Of CommandResult)
         Dim results As New List(Of CommandResult)
-        ' Because BuildInsertStatement is given a placeholder row, a where clause is always
+        ' Because BuildUpdateStatement is given a placeholder row, a where clause is always
         ' emitted; if whereFieldNames is empty there is no filter, and every row is updated.
-        Dim sqlString As String = SqlQueryBuilder.BuildInsertStatement(tableName, setFieldNames, whereFieldNames)
+        Dim sqlString As String = SqlQueryBuilder.BuildUpdateStatement(tableName, setFieldNames, whereFieldNames)
 
         Dim sqliteParameterList As List(Of SQLiteParameter) = setSqliteParameterList
         ' sqliteParameterList is the caller's setSqliteParameterList and not a copy, so the
@@ -399,14 +398,14 @@ Friend Module SqlQueryBuilder
     Friend Const sqliteParamCharacter As String = "@"
     Friend Const sqliteParamUpdateCharacter As String = "$"
 
-    Friend Function BuildInsertStatement(tableName As String, whereFieldNames As List(Of String), whereValues As List(Of List(Of Object))) As String
+    Friend Function BuildDeleteStatement(tableName As String, whereFieldNames As List(Of String), whereValues As List(Of List(Of Object))) As String
         'Assume whereValues is never Nothing
-        Dim whereText As String = BuildValueRows(whereFieldNames, whereValues)
+        Dim whereText As String = BuildWhereClause(whereFieldNames, whereValues)
         Dim sqlString As String = String.Format("delete from {0} {1}", tableName, whereText)
         Return sqlString
     End Function
 
-    Friend Function BuildAssignmentList(Of T)(items As List(Of T), prefix As String) As String
+    Friend Function BuildParameterList(Of T)(items As List(Of T), prefix As String) As String
         ' Produces the prefix followed by each item, for example {"id","name"} with "@" gives
         ' "@id" and "@name", which Join then combines.
         Dim fullList As String = Join(items.Select(Function(value) prefix & value.ToString()).ToList())
@@ -414,47 +413,45 @@ Friend Module SqlQueryBuilder
     End Function
 
     Friend Function BuildAssignmentList(items As List(Of String), prefix As String) As String
-        ' For a List(Of String), calls without type arguments resolve to this non-generic
-        ' overload, which produces "name = @name" forms.
+        ' Produces "name = @name" forms.
         Dim fullList As String = Join(items.Select(Function(value) BuildQualifiedEquality(value, prefix)).ToList())
         Return fullList
     End Function
 
-    Friend Function BuildConditionalStatement(tableName As String, selectFieldNames As List(Of String), whereFieldNames As List(Of String),
+    Friend Function BuildSelectStatement(tableName As String, selectFieldNames As List(Of String), whereFieldNames As List(Of String),
                                     whereValues As List(Of List(Of Object))) As String
         'Assume whereValues is never Nothing
         Dim selectText As String = "*"
         If Any(selectFieldNames) Then
             selectText = Join(selectFieldNames)
         End If
-        Dim whereText As String = BuildValueRows(whereFieldNames, whereValues)
+        Dim whereText As String = BuildWhereClause(whereFieldNames, whereValues)
         Dim sqlString As String = String.Format("select {0} from {1} {2}", selectText, tableName, whereText)
         Return sqlString
     End Function
 
-    Friend Function BuildInsertStatement(tableName As String, setFieldNames As List(Of String), whereFieldNames As List(Of String)) As String
+    Friend Function BuildUpdateStatement(tableName As String, setFieldNames As List(Of String), whereFieldNames As List(Of String)) As String
         Dim setText As String = BuildAssignmentList(setFieldNames, sqliteParamUpdateCharacter)
-        ' The placeholder row only makes Any true so that BuildValueRows emits the where clause;
+        ' The placeholder row only makes Any true so that BuildWhereClause emits the where clause;
         ' its value is never used.
-        Dim whereText As String = BuildValueRows(whereFieldNames, (New List(Of Object)() {(New Object() {New Object}).ToList}).ToList)
+        Dim whereText As String = BuildWhereClause(whereFieldNames, (New List(Of Object)() {(New Object() {New Object}).ToList}).ToList)
         Dim sqlString As String = String.Format("update {0} set {1} {2}", tableName, setText, whereText)
         Return sqlString
     End Function
 
-    Friend Function BuildTableClause(tableName As String, insertFieldNames As List(Of String)) As String
+    Friend Function BuildInsertStatement(tableName As String, insertFieldNames As List(Of String)) As String
 
         Dim insertFieldsText As String = Join(insertFieldNames)
-        ' The explicit (Of String) forces the generic overload, which gives bare "@field" names
-        ' and not "field = @field".
-        Dim sqliteFieldParamsText As String = BuildAssignmentList(Of String)(insertFieldNames, "@")
+        ' Bare "@field" names, not "field = @field".
+        Dim sqliteFieldParamsText As String = BuildParameterList(insertFieldNames, sqliteParamCharacter)
         Dim sqlString As String = String.Format("insert into {0} ({1}) values ({2})", tableName, insertFieldsText, sqliteFieldParamsText)
         Return sqlString
     End Function
 
-    Friend Function CreateParameters(fieldNames As List(Of String), sqliteParamCharacter As String) As List(Of SQLiteParameter)
+    Friend Function CreateParameters(fieldNames As List(Of String), prefix As String) As List(Of SQLiteParameter)
         Dim sqlParams As New List(Of SQLiteParameter)
         For i As Integer = 0 To fieldNames.Count - 1
-            Dim sqliteParam As New SQLiteParameter(sqliteParamCharacter & fieldNames(i))
+            Dim sqliteParam As New SQLiteParameter(prefix & fieldNames(i))
             sqlParams.Add(sqliteParam)
         Next
         Return sqlParams
@@ -465,7 +462,7 @@ Friend Module SqlQueryBuilder
         Return String.Format("{0} = {1}{2}", fieldName, qualifier, fieldName)
     End Function
 
-    Friend Function BuildValueRows(whereFieldNames As List(Of String), whereValues As List(Of List(Of Object))) As String
+    Friend Function BuildWhereClause(whereFieldNames As List(Of String), whereValues As List(Of List(Of Object))) As String
         Dim clauseText As String
         Dim clauseBuilder As New StringBuilder
         Dim isFirst As Boolean
@@ -488,7 +485,7 @@ Friend Module SqlQueryBuilder
     End Function
 
     ' This is called by readRecords.
-    Friend Function CreateParameterBatches(whereFieldNames As List(Of String), whereValues As List(Of List(Of Object))) As List(Of List(Of SQLiteParameter))
+    Friend Function CreateWhereParameterRows(whereFieldNames As List(Of String), whereValues As List(Of List(Of Object))) As List(Of List(Of SQLiteParameter))
         Dim listOfListOfParams As New List(Of List(Of SQLiteParameter))
         Dim singleListOfParams As List(Of SQLiteParameter)
 
@@ -499,7 +496,7 @@ Friend Module SqlQueryBuilder
             For i As Integer = 0 To whereFieldNames.Count - 1
                 Dim fieldName As String = whereFieldNames(i)
                 Dim fieldValue = paramList(i)
-                ' The name must carry the same prefix that BuildValueRows writes into the where
+                ' The name must carry the same prefix that BuildWhereClause writes into the where
                 ' clause.
                 Dim param As New SQLiteParameter(sqliteParamCharacter & fieldName, fieldValue)
                 singleListOfParams.Add(param)
