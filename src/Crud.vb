@@ -78,11 +78,7 @@ End Class
 
 Public Class Crud
     Protected _connection As SQLiteConnection
-    ''' <summary>
-    ''' Declared as Object, so the Add calls below are late-bound and GetErrors converts it back to
-    ''' the list type at run time.
-    ''' </summary>
-    Protected _errors As Object = New List(Of CrudError)
+    Protected _errors As New List(Of CrudError)
 
     Public Sub New(libraryDatabaseName As String, Optional companyNumber As Integer? = Nothing)
         Dim dba As New DatabaseAccess(libraryDatabaseName, companyNumber)

@@ -6,12 +6,12 @@ Imports Newtonsoft.Json
 ''' key in any initializer throws at that point and makes every later use of the module fail.
 ''' </summary>
 Public Module LighterSettings
-    Private ReadOnly _crudBatchSize = 10000
+    Private ReadOnly _crudBatchSize As Integer = 10000
     ''' <summary>
     ''' Property names to leave out of a table's columns, applied in FilterQualifiedProperties.
     ''' Names must match property names exactly, including case.
     ''' </summary>
-    Private ReadOnly _excludedFieldsByTable = New Dictionary(Of String, String()) From {
+    Private ReadOnly _excludedFieldsByTable As New Dictionary(Of String, String()) From {
         {
             StringDecoder.cb(-1330811916),
             {
@@ -27,7 +27,7 @@ Public Module LighterSettings
         }
        }
 
-    Private ReadOnly _piMutexName = "Sage50_vsd_Changes_Watcher"
+    Private ReadOnly _piMutexName As String = "Sage50_vsd_Changes_Watcher"
 
     ''' <summary>
     ''' Tables listed here get a PRIMARY KEY made from these property names. Any table not listed
@@ -35,7 +35,7 @@ Public Module LighterSettings
     ''' the order in these arrays. A listed name that matches no kept property adds nothing to the
     ''' key.
     ''' </summary>
-    Private ReadOnly _primaryKeysByTable = New Dictionary(Of String, String()) From {
+    Private ReadOnly _primaryKeysByTable As New Dictionary(Of String, String()) From {
         {StringDecoder.cb(-1330812906), {StringDecoder.cb(-1330812889)}},
         {StringDecoder.cb(-1330812870), {StringDecoder.cb(-1330812727), StringDecoder.cb(-1330812711)}},
         {StringDecoder.cb(-1330812693), {StringDecoder.cb(-1330812727), StringDecoder.cb(-1330812678)}},
@@ -69,7 +69,7 @@ Public Module LighterSettings
         {StringDecoder.cb(-1330811083), {StringDecoder.cb(-1330812727), StringDecoder.cb(-1330810933)}}
        }
 
-    Private ReadOnly _sage50InsertBatchSize = 10000
+    Private ReadOnly _sage50InsertBatchSize As Integer = 10000
 
     ''' <summary>
     ''' Maps a type name to the SQLite column type text. Several source types share the same target.

@@ -5,7 +5,7 @@ Imports System.Data.SQLite
 ''' </summary>
 Public Class TableCreation(Of T)
     Protected ReadOnly _crud As Crud
-    Protected ReadOnly _mutexName As Object
+    Protected ReadOnly _mutexName As String
     Protected _tableBlueprint As TableBlueprint(Of T)
     Friend Sub New(crud As Crud, recreateIfItAlreadyExists As Boolean, Optional mutexName As String = Nothing)
         _crud = crud
