@@ -32,7 +32,7 @@ Friend Module CollectionHelpers
     ''' Splits the rows, in order, into batches of at most batchSize rows. No rows give one empty
     ''' batch, so that a statement without value rows still runs once.
     ''' </summary>
-    Friend Function ListOf(Of T)(rows As List(Of List(Of T)), batchSize As Integer) As List(Of List(Of List(Of T)))
+    Friend Function SplitIntoBatches(Of T)(rows As List(Of List(Of T)), batchSize As Integer) As List(Of List(Of List(Of T)))
         Dim batches As New List(Of List(Of List(Of T)))
         If Not Any(rows) Then
             batches.Add(New List(Of List(Of T)))

@@ -3,8 +3,8 @@ Friend NotInheritable Class ConstantValueField
 
     Private ReadOnly _value As Object
 
-    Protected Friend Sub New(fieldName As String, fieldType As Type, value As Object, Optional baseFlag As Boolean = False)
-        MyBase.New(fieldName, fieldType, baseFlag)
+    Protected Friend Sub New(fieldName As String, fieldType As Type, value As Object, Optional isPrimaryKey As Boolean = False)
+        MyBase.New(fieldName, fieldType, isPrimaryKey)
         _value = value
     End Sub
 

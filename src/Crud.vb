@@ -116,7 +116,7 @@ Public Class Crud
         Dim results As New List(Of CommandResult)
         ' Each element of batches goes to its own ExecuteWithMutex call, so each one gets its own
         ' lock and its own transaction.
-        Dim batches As List(Of List(Of List(Of Object))) = ListOf(Of Object)(sqliteParams, LighterSettings.crudBatchSize)
+        Dim batches As List(Of List(Of List(Of Object))) = SplitIntoBatches(Of Object)(sqliteParams, LighterSettings.crudBatchSize)
 
         For Each batch As List(Of List(Of Object)) In batches
             Dim partialResults As List(Of CommandResult) = ExecuteWithMutex(sqlString, sqliteParameterList, batch, mutexName)
@@ -296,7 +296,7 @@ Public Class Crud
     Public Function insertRecords(tableName As String, insertFieldNames As List(Of String), insertValues As List(Of List(Of Object)), Optional mutexName As String = Nothing) As List(Of CommandResult)
         Dim results As New List(Of CommandResult)
         Dim sqlString As String = SqlQueryBuilder.BuildInsertStatement(tableName, insertFieldNames)
-        Dim listOfListsOfInsertValues As List(Of List(Of List(Of Object))) = ListOf(Of Object)(insertValues, LighterSettings.crudBatchSize)
+        Dim listOfListsOfInsertValues As List(Of List(Of List(Of Object))) = SplitIntoBatches(Of Object)(insertValues, LighterSettings.crudBatchSize)
         Dim partialResults As List(Of CommandResult)
         ' The prefix must match the one that BuildInsertStatement writes into the values list.
         Dim insertSqliteParameterList As List(Of SQLiteParameter) = SqlQueryBuilder.CreateParameters(insertFieldNames, sqliteParamCharacter)
@@ -346,7 +346,7 @@ Public Class Crud
         Dim params As List(Of List(Of Object)) = setParams
         AddToList(params, whereParams)
 
-        Dim listOfListsOfParams As List(Of List(Of List(Of Object))) = ListOf(Of Object)(params, LighterSettings.crudBatchSize)
+        Dim listOfListsOfParams As List(Of List(Of List(Of Object))) = SplitIntoBatches(Of Object)(params, LighterSettings.crudBatchSize)
         For Each paramsSingleBatch As List(Of List(Of Object)) In listOfListsOfParams
             Dim partialResults As List(Of CommandResult) = ExecuteWithMutex(sqlString, sqliteParameterList, paramsSingleBatch, mutexName)
             results.AddRange(partialResults)
@@ -376,7 +376,7 @@ Public Class Crud
             results = ExecuteWithMutex(sqlString, sqliteParameterList, sqliteParams, mutexName)
             commandResults.AddRange(results)
         Else
-            batches = ListOf(Of Object)(sqliteParams, LighterSettings.crudBatchSize)
+            batches = SplitIntoBatches(Of Object)(sqliteParams, LighterSettings.crudBatchSize)
             For Each batch As List(Of List(Of Object)) In batches
                 Dim partialResults As List(Of CommandResult) = ExecuteWithMutex(sqlString, sqliteParameterList, batch, mutexName)
                 commandResults.AddRange(partialResults)

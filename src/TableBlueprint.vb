@@ -22,7 +22,7 @@ Public Class TableBlueprint(Of T)
         _hasDefaultPrimaryKey = hasDefaultPrimaryKey(_tableName)
         ' This must run after _tableName is set and before createFieldList, which walks these
         ' properties.
-        _qualifiedTypeProperties = FilterQualifiedProperties(properties:=genericProperties, tableName:=_tableName, declaringTypeToSkip:=_genericType.Name)
+        _qualifiedTypeProperties = FilterQualifiedProperties(properties:=genericProperties, tableName:=_tableName, declaringTypeToKeep:=_genericType.Name)
         _fields = createFieldList()
     End Sub
     Private Function fetchPrimaryFields() As List(Of String)
@@ -70,10 +70,10 @@ Public Class TableBlueprint(Of T)
     End Function
     ''' <summary>
     ''' Drops collection-typed and excluded properties. When a name occurs twice, as with a derived
-    ''' type hiding a base property, the one declared on declaringTypeToSkip replaces the earlier
+    ''' type hiding a base property, the one declared on declaringTypeToKeep replaces the earlier
     ''' entry and moves to the end. Otherwise the first one seen is kept.
     ''' </summary>
-    Friend Function FilterQualifiedProperties(properties() As PropertyInfo, tableName As String, declaringTypeToSkip As String) As List(Of PropertyInfo)
+    Friend Function FilterQualifiedProperties(properties() As PropertyInfo, tableName As String, declaringTypeToKeep As String) As List(Of PropertyInfo)
         Dim propertyToEvaluate As PropertyInfo
         Dim qualifiedTypeProperties As New List(Of PropertyInfo)
 
@@ -91,7 +91,7 @@ Public Class TableBlueprint(Of T)
                 Next
                 If duplicatedProperty IsNot Nothing Then 'this might result from a child object inheriting from a base object that adds/overrides a property
                     ' Only simple type names are compared.
-                    If propertyToEvaluate.DeclaringType.Name = declaringTypeToSkip Then
+                    If propertyToEvaluate.DeclaringType.Name = declaringTypeToKeep Then
                         qualifiedTypeProperties.Remove(duplicatedProperty)
                         qualifiedTypeProperties.Add(propertyToEvaluate)
                     End If
@@ -102,11 +102,11 @@ Public Class TableBlueprint(Of T)
         Next
         Return qualifiedTypeProperties
     End Function
-    Friend Function GetFieldNames(fieldNamesOnly As Boolean) As List(Of String)
+    Friend Function GetFieldNames(primaryFieldsOnly As Boolean) As List(Of String)
         Dim fieldList As New List(Of String)
         For Each blueprint As FieldBlueprint In _fields
             ' When the flag is True, only user-defined key components are returned.
-            If Not fieldNamesOnly OrElse blueprint.isUserDefinedPrimaryKeyComponent Then
+            If Not primaryFieldsOnly OrElse blueprint.isUserDefinedPrimaryKeyComponent Then
                 fieldList.Add(blueprint.getFieldName())
             End If
         Next
