@@ -81,8 +81,7 @@ Public Class Crud
     Protected _errors As New List(Of CrudError)
 
     Public Sub New(libraryDatabaseName As String, Optional companyNumber As Integer? = Nothing)
-        Dim dba As New DatabaseAccess(libraryDatabaseName, companyNumber)
-        _connection = dba.connection
+        _connection = New DatabaseAccess(libraryDatabaseName, companyNumber).connection
     End Sub
 
     ''' <summary>
@@ -310,8 +309,7 @@ Public Class Crud
     Public Function readRecords(tableName As String, selectFieldNames As List(Of String), whereFieldNames As List(Of String), whereValues As List(Of List(Of Object)), Optional mutexName As String = Nothing) As DataTable
         Dim sqlString As String = SqlQueryBuilder.BuildSelectStatement(tableName, selectFieldNames, whereFieldNames, whereValues)
         Dim sqliteParamsListOfLists As List(Of List(Of SQLiteParameter)) = SqlQueryBuilder.CreateWhereParameterRows(whereFieldNames, whereValues)
-        Dim dt As DataTable = QueryDataTableWithMutex(sqlString, sqliteParamsListOfLists, mutexName)
-        Return dt
+        Return QueryDataTableWithMutex(sqlString, sqliteParamsListOfLists, mutexName)
     End Function
 
     Public Function updateRecord(tableName As String, setFieldNames As List(Of String), setValues As List(Of Object), whereFieldNames As List(Of String), whereValues As List(Of Object), Optional mutexName As String = Nothing) As List(Of CommandResult)
@@ -326,8 +324,7 @@ Public Class Crud
         ' both lists gets two separate parameters as long as the two characters differ.
         Dim setSqliteParameterList As List(Of SQLiteParameter) = SqlQueryBuilder.CreateParameters(setFieldNames, sqliteParamUpdateCharacter)
         Dim whereSqliteParameterList As List(Of SQLiteParameter) = SqlQueryBuilder.CreateParameters(whereFieldNames, sqliteParamCharacter)
-        Dim updateResults As List(Of CommandResult) = updateRecords(tableName, setFieldNames, setSqliteParameterList, listOfSetValues, whereFieldNames, whereSqliteParameterList, listOfWhereValues, mutexName)
-        Return updateResults
+        Return updateRecords(tableName, setFieldNames, setSqliteParameterList, listOfSetValues, whereFieldNames, whereSqliteParameterList, listOfWhereValues, mutexName)
     End Function
 
     Public Function updateRecords(tableName As String, setFieldNames As List(Of String), ByRef setSqliteParameterList As List(Of SQLiteParameter), setParams As List(Of List(Of Object)), whereFieldNames As List(Of String), ByRef whereSqliteParameterList As List(Of SQLiteParameter), whereParams As List(Of List(Of Object)), Optional mutexName As String = Nothing) As List(Of CommandResult)
@@ -358,7 +355,6 @@ Public Class Crud
     Public Function executeSql(sqlString As String, ByRef sqliteParameterList As List(Of SQLiteParameter), sqliteParams As List(Of List(Of Object)), Optional mutexName As String = Nothing) As List(Of CommandResult)
 
         Dim commandResults As New List(Of CommandResult)
-        Dim results As List(Of CommandResult)
         Dim batches As List(Of List(Of List(Of Object)))
 
         ' Because sqliteParameterList is ByRef, the caller's variable also receives the new empty
@@ -373,8 +369,7 @@ Public Class Crud
 
         If sqliteParams Is Nothing OrElse sqliteParams.Count = 0 Then
             ' With no value rows, the statement runs once without parameters.
-            results = ExecuteWithMutex(sqlString, sqliteParameterList, sqliteParams, mutexName)
-            commandResults.AddRange(results)
+            commandResults.AddRange(ExecuteWithMutex(sqlString, sqliteParameterList, sqliteParams, mutexName))
         Else
             batches = SplitIntoBatches(Of Object)(sqliteParams, LighterSettings.crudBatchSize)
             For Each batch As List(Of List(Of Object)) In batches
@@ -397,21 +392,18 @@ Friend Module SqlQueryBuilder
     Friend Function BuildDeleteStatement(tableName As String, whereFieldNames As List(Of String), whereValues As List(Of List(Of Object))) As String
         'Assume whereValues is never Nothing
         Dim whereText As String = BuildWhereClause(whereFieldNames, whereValues)
-        Dim sqlString As String = String.Format("delete from {0} {1}", tableName, whereText)
-        Return sqlString
+        Return String.Format("delete from {0} {1}", tableName, whereText)
     End Function
 
     Friend Function BuildParameterList(Of T)(items As List(Of T), prefix As String) As String
         ' Produces the prefix followed by each item, for example {"id","name"} with "@" gives
         ' "@id" and "@name", which Join then combines.
-        Dim fullList As String = Join(items.Select(Function(value) prefix & value.ToString()).ToList())
-        Return fullList
+        Return Join(items.Select(Function(value) prefix & value.ToString()).ToList())
     End Function
 
     Friend Function BuildAssignmentList(items As List(Of String), prefix As String) As String
         ' Produces "name = @name" forms.
-        Dim fullList As String = Join(items.Select(Function(value) BuildQualifiedEquality(value, prefix)).ToList())
-        Return fullList
+        Return Join(items.Select(Function(value) BuildQualifiedEquality(value, prefix)).ToList())
     End Function
 
     Friend Function BuildSelectStatement(tableName As String, selectFieldNames As List(Of String), whereFieldNames As List(Of String),
@@ -422,8 +414,7 @@ Friend Module SqlQueryBuilder
             selectText = Join(selectFieldNames)
         End If
         Dim whereText As String = BuildWhereClause(whereFieldNames, whereValues)
-        Dim sqlString As String = String.Format("select {0} from {1} {2}", selectText, tableName, whereText)
-        Return sqlString
+        Return String.Format("select {0} from {1} {2}", selectText, tableName, whereText)
     End Function
 
     Friend Function BuildUpdateStatement(tableName As String, setFieldNames As List(Of String), whereFieldNames As List(Of String)) As String
@@ -431,8 +422,7 @@ Friend Module SqlQueryBuilder
         ' The placeholder row only makes Any true so that BuildWhereClause emits the where clause;
         ' its value is never used.
         Dim whereText As String = BuildWhereClause(whereFieldNames, (New List(Of Object)() {(New Object() {New Object}).ToList}).ToList)
-        Dim sqlString As String = String.Format("update {0} set {1} {2}", tableName, setText, whereText)
-        Return sqlString
+        Return String.Format("update {0} set {1} {2}", tableName, setText, whereText)
     End Function
 
     Friend Function BuildInsertStatement(tableName As String, insertFieldNames As List(Of String)) As String
@@ -440,8 +430,7 @@ Friend Module SqlQueryBuilder
         Dim insertFieldsText As String = Join(insertFieldNames)
         ' Bare "@field" names, not "field = @field".
         Dim sqliteFieldParamsText As String = BuildParameterList(insertFieldNames, sqliteParamCharacter)
-        Dim sqlString As String = String.Format("insert into {0} ({1}) values ({2})", tableName, insertFieldsText, sqliteFieldParamsText)
-        Return sqlString
+        Return String.Format("insert into {0} ({1}) values ({2})", tableName, insertFieldsText, sqliteFieldParamsText)
     End Function
 
     Friend Function CreateParameters(fieldNames As List(Of String), prefix As String) As List(Of SQLiteParameter)
